@@ -75,5 +75,32 @@ Namespace My.Resources
                 Return CType(obj,System.Drawing.Bitmap)
             End Get
         End Property
+        
+        '''<summary>
+        '''  Reads the embedded PNG logo_white2.png as a System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property logo_white2() As System.Drawing.Bitmap
+            Get
+                Return New System.Drawing.Bitmap(GetType(Resources).Assembly.GetManifestResourceStream("logo_white2.png"))
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Reads the embedded PNG Quad.png as a System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Quad() As System.Drawing.Bitmap
+            Get
+                Return New System.Drawing.Bitmap(GetType(Resources).Assembly.GetManifestResourceStream("Quad.png"))
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Reads the embedded PNG Quad_Mark.png as a System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Quad_Mark() As System.Drawing.Bitmap
+            Get
+                Return New System.Drawing.Bitmap(GetType(Resources).Assembly.GetManifestResourceStream("Quad_Mark.png"))
+            End Get
+        End Property
     End Module
 End Namespace
