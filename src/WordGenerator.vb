@@ -168,7 +168,7 @@ Partial Public Class WordGenerator
       ' AggiungiSegnalibro replaces the paragraph properties with ones that have no Tabs, so Tabs
       ' can be missing here.
       If LastParagraph.ParagraphProperties.Tabs Is Nothing Then LastParagraph.ParagraphProperties.Tabs = New Tabs()
-      LastParagraph.ParagraphProperties.Tabs.ClearAllAttributes()
+      LastParagraph.ParagraphProperties.Tabs.RemoveAllChildren()
 
       For Each ct As CustomTabStop In lstCustomTab
         LastParagraph.ParagraphProperties.Tabs.AppendChild(Of TabStop)(New TabStop() With {
@@ -566,7 +566,7 @@ Partial Public Class WordGenerator
   End Function
 
   Private Function ColorToHex(colore As System.Drawing.Color) As StringValue
-    Return System.Drawing.ColorTranslator.ToHtml(colore).Replace("", "")
+    Return System.Drawing.ColorTranslator.ToHtml(System.Drawing.Color.FromArgb(colore.ToArgb())).Replace("#", "")
   End Function
 
   ''' <summary>
@@ -631,7 +631,7 @@ Partial Public Class WordGenerator
     If colNumber > 1 Then
       cols = New Columns() With {.EqualWidth = True, .ColumnCount = CShort(colNumber)}
 
-      ip.Append(cols)
+      ip.SectionProperties.Append(cols)
     End If
 
     para.Append(ip)
