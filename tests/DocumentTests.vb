@@ -9,6 +9,17 @@ Public Class DocumentTests
     Return WordprocessingDocument.Open(New IO.MemoryStream(ms.ToArray()), False)
   End Function
 
+  Friend Shared Function Paragrafi(doc As WordprocessingDocument) As List(Of Paragraph)
+    Return doc.MainDocumentPart.Document.Body.Elements(Of Paragraph)().ToList()
+  End Function
+
+  Friend Shared Function Dati(parte As OpenXmlPart) As Byte()
+    Using dest As New IO.MemoryStream(), orig = parte.GetStream()
+      orig.CopyTo(dest)
+      Return dest.ToArray()
+    End Using
+  End Function
+
   Private Shared Sub VerificaDocumento(doc As WordprocessingDocument)
     Dim main = doc.MainDocumentPart
     Dim sect = main.Document.Body.Elements(Of SectionProperties)().Single()
@@ -52,10 +63,7 @@ Public Class DocumentTests
     WordGenerator.LogoFooter = Convert.ToBase64String(png)
     Try
       Using doc = Crea(Sub(wg) Return)
-        Dim footerPart = doc.MainDocumentPart.FooterParts.Single()
-        Dim dati As New IO.MemoryStream()
-        footerPart.ImageParts.Single().GetStream().CopyTo(dati)
-        Assert.Equal(png, dati.ToArray())
+        Assert.Equal(png, Dati(doc.MainDocumentPart.FooterParts.Single().ImageParts.Single()))
       End Using
     Finally
       WordGenerator.LogoFooter = Nothing
