@@ -31,7 +31,7 @@ Public Class TableTests
       Dim run = Cella(t, 1, 0).Descendants(Of Run)().Single()
       Assert.Equal({"Text", "Break", "Text"}, run.ChildElements.Skip(1).Select(Function(e) e.GetType().Name))
       Assert.Equal("16", run.RunProperties.FontSize.Val.Value)
-            Assert.Equal("FFFF00", Cella(t, 1, 1).TableCellProperties.Shading.Fill.Value)
+      Assert.Equal("FFFF00", Cella(t, 1, 1).TableCellProperties.Shading.Fill.Value)
 
       Assert.Equal({MergedCellValues.Restart, MergedCellValues.Continue},
                    {0, 1}.Select(Function(c) Cella(t, 2, c).TableCellProperties.HorizontalMerge.Val.Value))
