@@ -117,7 +117,8 @@ Partial Public Class WordGenerator
     'La prima cella contiene il numero pagina
     tc = New TableCell()
 
-    pr = New Paragraph(New TableCellProperties(New TableCellVerticalAlignment() With {.Val = TableVerticalAlignmentValues.Center}))
+    tc.Append(New TableCellProperties(New TableCellVerticalAlignment() With {.Val = TableVerticalAlignmentValues.Center}))
+    pr = New Paragraph()
 
     rProv = New Run()
     ' Size 14 half-points is 7 pt.
@@ -236,7 +237,7 @@ Partial Public Class WordGenerator
                                 New EndMargin() With {.Width = "", .Type = TableWidthUnitValues.Dxa}
                                 )
                 )
-        tc.AppendChild(tcp)
+        tc.PrependChild(tcp)
 
         tr.AppendChild(tc)
       Next
@@ -357,8 +358,8 @@ Partial Public Class WordGenerator
         .Fill = ColorToHex(colore)
     }
 
-    ' Each call appends another Shading element.
-    tProp.Append(ShadingParam)
+    ' A later call replaces the shading.
+    tProp.Shading = ShadingParam
     cell.TableCellProperties = tProp
 
   End Sub
@@ -408,9 +409,8 @@ Partial Public Class WordGenerator
     rigaTabella = tabella.Elements(Of TableRow)().ElementAt(riga)
     For i As Integer = colonnaA To colonnaB
       Dim cell As TableCell = rigaTabella.Elements(Of TableCell)().ElementAt(i)
-      ' This replaces the whole cell properties, dropping width, margins and shading. Apply
-      ' shading after merging.
-      cell.TableCellProperties = New TableCellProperties()
+      ' Width, margins and shading are kept.
+      If cell.TableCellProperties Is Nothing Then cell.TableCellProperties = New TableCellProperties()
       cell.TableCellProperties.HorizontalMerge = New HorizontalMerge() With {.Val = If(i = colonnaA, MergedCellValues.Restart, MergedCellValues.Continue)}
     Next
   End Sub
@@ -421,8 +421,8 @@ Partial Public Class WordGenerator
   Public Sub UnisciCelleColonnaTabella(tabella As Table, rigaA As Integer, rigaB As Integer, colonna As Integer)
     For i As Integer = rigaA To rigaB
       Dim cell As TableCell = tabella.Elements(Of TableRow)().ElementAt(i).Elements(Of TableCell)().ElementAt(colonna)
-      ' Replaces the whole properties, including any horizontal merge set on the same cell.
-      cell.TableCellProperties = New TableCellProperties()
+      ' Keeps the other properties, including any horizontal merge set on the same cell.
+      If cell.TableCellProperties Is Nothing Then cell.TableCellProperties = New TableCellProperties()
       cell.TableCellProperties.VerticalMerge = New VerticalMerge() With {.Val = If(i = rigaA, MergedCellValues.Restart, MergedCellValues.Continue)}
     Next
   End Sub

@@ -34,7 +34,7 @@ Partial Public Class WordGenerator
                                             .Id = "rId2"
                                            }
     ' The id must equal the one given to the FooterPart in CreaFooter.
-    sectionParam.Append(footerRef)
+    sectionParam.PrependChild(footerRef)
 
     ' Must be appended before CreaFooter and before any width or height query.
     body.Append(sectionParam)

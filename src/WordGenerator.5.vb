@@ -1,12 +1,11 @@
 Partial Public Class WordGenerator
 
   ''' <summary>
-  ''' The xmlns declaration is needed so the w: prefix resolves when the XML is parsed into the
-  ''' SdtBlock.
+  ''' The xmlns declaration is needed so the w: prefix resolves when the XML is parsed as the
+  ''' content of the SdtBlock.
   ''' </summary>
   Private Shared Function ReturnTOCContent() As String
-    Return "<w:sdt xmlns:w=" & """" & "http://schemas.openxmlformats.org/wordprocessingml/2006/main" & """" & ">" &
-              "<w:sdtContent>" &
+    Return "<w:sdtContent xmlns:w=" & """" & "http://schemas.openxmlformats.org/wordprocessingml/2006/main" & """" & ">" &
                 "<w:p>" &
                   "<w:r>" &
                     "<w:fldChar w:fldCharType=" & """" & "begin" & """" & "/>" &
@@ -18,8 +17,7 @@ Partial Public Class WordGenerator
                       "<w:fldChar w:fldCharType=" & """" & "end" & """" & "/>" &
                   "</w:r>" &
                   "</w:p> " &
-              "</w:sdtContent>" &
-            "</w:sdt>"
+              "</w:sdtContent>"
   End Function
 
 End Class

@@ -23,6 +23,7 @@ Public Class DocumentTests
   Private Shared Sub VerificaDocumento(doc As WordprocessingDocument)
     Dim main = doc.MainDocumentPart
     Dim sect = main.Document.Body.Elements(Of SectionProperties)().Single()
+    Assert.IsType(Of FooterReference)(sect.FirstChild)
     Assert.Equal(11906UI, sect.GetFirstChild(Of PageSize)().Width.Value)
     Assert.Equal(16838UI, sect.GetFirstChild(Of PageSize)().Height.Value)
     Assert.Equal({"Heading1", "Heading2", "Heading3", "Heading4", "Heading5"},
@@ -31,6 +32,7 @@ Public Class DocumentTests
     Dim footerPart = main.GetPartById(sect.GetFirstChild(Of FooterReference)().Id)
     Dim footer = CType(footerPart, FooterPart).Footer
     Assert.Contains(footer.Descendants(Of FieldCode)(), Function(f) f.Text.Trim() = "PAGE")
+    Assert.Equal(TableVerticalAlignmentValues.Center, footer.Descendants(Of TableCell)().First().TableCellProperties.TableCellVerticalAlignment.Val.Value)
     Dim blip = footer.Descendants(Of DocumentFormat.OpenXml.Drawing.Blip)().Single()
     Assert.IsType(Of ImagePart)(footerPart.GetPartById(blip.Embed.Value))
   End Sub

@@ -64,6 +64,7 @@ Public Class StructureTests
     Using doc = DocumentTests.Crea(Sub(wg) wg.AggiungiTOC(False, False))
       Dim sdt = doc.MainDocumentPart.Document.Body.Elements(Of SdtBlock)().Single()
       Assert.Contains("TOC \o", sdt.InnerText)
+      Assert.IsType(Of SdtContentBlock)(sdt.ChildElements.Single())
       Assert.NotNull(sdt.PreviousSibling(Of Paragraph)().Descendants(Of SectionProperties)().SingleOrDefault())
       Assert.NotNull(sdt.NextSibling(Of Paragraph)().Descendants(Of SectionProperties)().SingleOrDefault())
       Assert.True(doc.MainDocumentPart.DocumentSettingsPart.Settings.GetFirstChild(Of UpdateFieldsOnOpen)().Val.Value)

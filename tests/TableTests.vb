@@ -9,12 +9,13 @@ Public Class TableTests
   <Fact>
   Public Sub Tabella_BordiTestiSfondiEUnioni()
     Using doc = DocumentTests.Crea(Sub(wg)
-                                     Dim t = wg.AggiungiTabella(3, 2)
+                                     Dim t = wg.AggiungiTabella(4, 2)
                                      wg.SetTestoCellaHeader(t, 0, 0, "H")
                                      wg.SetTestoCella(t, 1, 0, "a" & vbCrLf & "b")
+                                     wg.SetColoreSfondoCella(t, 1, 1, Color.Red)
+                                     wg.SetColoreSfondoCella(t, 1, 1, Color.Yellow)
                                      wg.UnisciCelleRigaTabella(t, 2, 0, 1)
                                      wg.UnisciCelleColonnaTabella(t, 0, 1, 1)
-                                     wg.SetColoreSfondoCella(t, 1, 1, Color.Yellow)
                                    End Sub)
       Dim t = doc.MainDocumentPart.Document.Body.Elements(Of Table)().Single()
       Dim tp = t.GetFirstChild(Of TableProperties)()
@@ -31,7 +32,12 @@ Public Class TableTests
       Dim run = Cella(t, 1, 0).Descendants(Of Run)().Single()
       Assert.Equal({"Text", "Break", "Text"}, run.ChildElements.Skip(1).Select(Function(e) e.GetType().Name))
       Assert.Equal("16", run.RunProperties.FontSize.Val.Value)
+      ' Shading set twice stays one element, in schema order, and merging keeps it and the width.
+      Assert.Equal({"TableCellWidth", "VerticalMerge", "Shading", "TableCellMargin"},
+                   Cella(t, 1, 1).TableCellProperties.ChildElements.Select(Function(e) e.GetType().Name))
       Assert.Equal("FFFF00", Cella(t, 1, 1).TableCellProperties.Shading.Fill.Value)
+      Assert.Equal("4513", Cella(t, 2, 1).TableCellProperties.TableCellWidth.Width.Value)
+      Assert.All(t.Descendants(Of TableCell)(), Sub(c) Assert.IsType(Of TableCellProperties)(c.FirstChild))
 
       Assert.Equal({MergedCellValues.Restart, MergedCellValues.Continue},
                    {0, 1}.Select(Function(c) Cella(t, 2, c).TableCellProperties.HorizontalMerge.Val.Value))
