@@ -78,6 +78,7 @@ Partial Public Class WordGenerator
     Dim footerPart As FooterPart
     Dim imgPart As DocumentFormat.OpenXml.Packaging.ImagePart
     Dim strmImg As IO.MemoryStream
+    Dim dimensioniLogo As System.Drawing.Size
     Dim footer As Footer
     Dim tt As Table
     Dim tp As TableProperties
@@ -155,11 +156,16 @@ Partial Public Class WordGenerator
     End If
 
     imgPart.FeedData(strmImg)
+    ' The logo is sized from the image stored, the built-in one or LogoFooter.
+    strmImg.Seek(0, IO.SeekOrigin.Begin)
+    Using logo As System.Drawing.Image = System.Drawing.Image.FromStream(strmImg)
+      dimensioniLogo = logo.Size
+    End Using
     strmImg.Dispose()
 
     ' The image part and its id belong to footerPart, so the relationship resolves inside the
     ' footer.
-    AggiungiImmagine(footerPart.GetIdOfPart(imgPart), 2.5F, My.Resources.logo_white2.Size, JustificationValues.Right, prImg)
+    AggiungiImmagine(footerPart.GetIdOfPart(imgPart), 2.5F, dimensioniLogo, JustificationValues.Right, prImg)
 
     tc2.Append(prImg)
 

@@ -392,7 +392,7 @@ Partial Public Class WordGenerator
   ''' The bitmap is embedded as PNG. A width of 0 or less uses the full text width. With aCapo False
   ''' the image stays on the current paragraph.
   ''' </summary>
-  Public Sub AggiungiImmagine(image As System.Drawing.Bitmap, larghezzaCentimetri As Single, Optional justification As JustificationValues = Nothing, Optional paragraph As Paragraph = Nothing, Optional aCapo As Boolean = True)
+  Public Sub AggiungiImmagine(image As System.Drawing.Bitmap, larghezzaCentimetri As Single, Optional justification As JustificationValues? = Nothing, Optional paragraph As Paragraph = Nothing, Optional aCapo As Boolean = True)
     'Il codice per aggiungere un immagine viene da qua
     'https://docs.microsoft.com/en-us/office/open-xml/how-to-insert-a-picture-into-a-word-processing-document
 
@@ -447,12 +447,12 @@ Partial Public Class WordGenerator
   ''' relationshipId must belong to the part that will hold the paragraph; CreaFooter passes an id
   ''' from the footer part.
   ''' </summary>
-  Private Sub AggiungiImmagine(relationshipId As String, larghezzaCentimetri As Single, size As System.Drawing.Size, Optional justification As JustificationValues = Nothing, Optional paragraph As Paragraph = Nothing)
+  Private Sub AggiungiImmagine(relationshipId As String, larghezzaCentimetri As Single, size As System.Drawing.Size, Optional justification As JustificationValues? = Nothing, Optional paragraph As Paragraph = Nothing)
 
     Dim width As Int64
     Dim height As Int64
 
-    If justification = Nothing Then
+    If justification Is Nothing Then
       justification = JustificationValues.Center
     End If
 
@@ -517,7 +517,7 @@ Partial Public Class WordGenerator
       paragraph.ParagraphProperties = New ParagraphProperties()
     End If
     ' This overwrites the alignment of the whole target paragraph.
-    paragraph.ParagraphProperties.Justification = New Justification() With {.Val = justification}
+    paragraph.ParagraphProperties.Justification = New Justification() With {.Val = justification.Value}
 
     paragraph.AppendChild(Of Run)(New Run(element))
   End Sub
@@ -638,7 +638,7 @@ Partial Public Class WordGenerator
     body.Append(para)
 
     ' Starts a new current paragraph so later text does not land in the break paragraph.
-    If colNumber > 1 Then CreaParagrafo()
+    CreaParagrafo()
   End Sub
 
 End Class

@@ -58,14 +58,18 @@ Public Class DocumentTests
   <Fact>
   Public Sub LogoFooter_MetteNelFooterIlPngDato()
     Dim ms As New IO.MemoryStream()
-    Dim bmp As New System.Drawing.Bitmap(30, 10)
+    Dim bmp As New System.Drawing.Bitmap(20, 20)
     bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
     Dim png = ms.ToArray()
 
     WordGenerator.LogoFooter = Convert.ToBase64String(png)
     Try
       Using doc = Crea(Sub(wg) Return)
-        Assert.Equal(png, Dati(doc.MainDocumentPart.FooterParts.Single().ImageParts.Single()))
+        Dim footerPart = doc.MainDocumentPart.FooterParts.Single()
+        Assert.Equal(png, Dati(footerPart.ImageParts.Single()))
+        ' A square logo stays square.
+        Dim estensione = footerPart.Footer.Descendants(Of DocumentFormat.OpenXml.Drawing.Wordprocessing.Extent)().Single()
+        Assert.Equal(estensione.Cx.Value, estensione.Cy.Value)
       End Using
     Finally
       WordGenerator.LogoFooter = Nothing

@@ -12,7 +12,7 @@ Public Class ImageTests
   <Fact>
   Public Sub AggiungiImmagine_IncorporaIlPngInCentimetri()
     Using doc = DocumentTests.Crea(Sub(wg)
-                                     wg.AggiungiImmagine(Immagine(), 4)
+                                     wg.AggiungiImmagine(Immagine(), 4, JustificationValues.Left)
                                      wg.AggiungiImmagine(Immagine(), 0)
                                    End Sub)
       Dim main = doc.MainDocumentPart
@@ -20,6 +20,8 @@ Public Class ImageTests
       ' 4 cm is 1440000 EMU; 0 takes the text width, 9026 twips of 635 EMU each.
       Assert.Equal({1440000L, 5731510L}, estensioni.Select(Function(e) e.Cx.Value))
       Assert.Equal({720000L, 2865755L}, estensioni.Select(Function(e) e.Cy.Value))
+      Assert.Equal({JustificationValues.Left, JustificationValues.Center},
+                   estensioni.Select(Function(e) e.Ancestors(Of Paragraph)().First().ParagraphProperties.Justification.Val.Value))
 
       Dim blip = main.Document.Body.Descendants(Of DocumentFormat.OpenXml.Drawing.Blip)().First()
       Dim parte = main.GetPartById(blip.Embed.Value)

@@ -65,8 +65,9 @@ Public Class StructureTests
       Dim sdt = doc.MainDocumentPart.Document.Body.Elements(Of SdtBlock)().Single()
       Assert.Contains("TOC \o", sdt.InnerText)
       Assert.IsType(Of SdtContentBlock)(sdt.ChildElements.Single())
-      Assert.NotNull(sdt.PreviousSibling(Of Paragraph)().Descendants(Of SectionProperties)().SingleOrDefault())
-      Assert.NotNull(sdt.NextSibling(Of Paragraph)().Descendants(Of SectionProperties)().SingleOrDefault())
+      Dim interruzione As Func(Of DocumentFormat.OpenXml.OpenXmlElement, Boolean) = Function(e) e.Descendants(Of SectionProperties)().Any()
+      Assert.True(sdt.ElementsBefore().Any(interruzione))
+      Assert.True(interruzione(sdt.NextSibling()))
       Assert.True(doc.MainDocumentPart.DocumentSettingsPart.Settings.GetFirstChild(Of UpdateFieldsOnOpen)().Val.Value)
     End Using
   End Sub

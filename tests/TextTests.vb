@@ -65,6 +65,9 @@ Public Class TextTests
       Assert.All(sezioni, Sub(s) Assert.Equal(SectionMarkValues.Continuous, s.GetFirstChild(Of SectionType)().Val.Value))
       Assert.Null(sezioni(0).GetFirstChild(Of Columns)())
       Assert.Equal(3S, sezioni(1).GetFirstChild(Of Columns)().ColumnCount.Value)
+      ' The text written after the one-column break belongs to the three-column section.
+      Dim testo = doc.MainDocumentPart.Document.Body.Elements(Of Paragraph)().Single(Function(p) p.InnerText = "testo")
+      Assert.Same(sezioni(0), testo.PreviousSibling(Of Paragraph)()?.ParagraphProperties.GetFirstChild(Of SectionProperties)())
     End Using
   End Sub
 
