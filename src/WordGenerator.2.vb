@@ -23,12 +23,12 @@ Partial Public Class WordGenerator
       ' Relationship ids are local to each package, so a source id could point to a different part
       ' here. The map translates old ids to new ones.
       Dim mappaImmagini As New Dictionary(Of String, String)()
+      Dim mappaRelazioni As New Dictionary(Of String, String)()
       Dim corpoOrigine As Wordprocessing.Body
 
       'Copio le immagini e mi salvo la corrispondenza degli id
       For Each imgOrigine As DocumentFormat.OpenXml.Packaging.ImagePart In parteOrigine.ImageParts
-        ' Only images of the source main part are copied. Other relationships in the copied
-        ' content keep their source ids.
+        ' Images are copied here; the other relationships of the copied content are copied below.
         Dim imgNuova As DocumentFormat.OpenXml.Packaging.ImagePart = docPart.AddImagePart(imgOrigine.ContentType)
         Dim idOrigine, idNuovo As String
 
@@ -47,10 +47,38 @@ Partial Public Class WordGenerator
       corpoOrigine = parteOrigine.Document.Body
       ' Nodes are deep-cloned because an element cannot belong to two documents.
       For Each elemento As OpenXmlElement In corpoOrigine.Elements()
+        ' The source's body-level section is not copied; this document keeps its own.
+        If TypeOf elemento Is SectionProperties Then Continue For
         Dim copia As OpenXmlElement = elemento.CloneNode(True)
         Dim blips As IEnumerable(Of DocumentFormat.OpenXml.Drawing.Blip) = copia.Descendants(Of DocumentFormat.OpenXml.Drawing.Blip)()
 
+        ' Hyperlinks, external targets and other parts (charts, headers) referenced by the copy get
+        ' a relationship here, and their ids are remapped. Image ids are remapped below.
+        For Each el As OpenXmlElement In copia.Descendants().Prepend(copia).ToList()
+          For Each attr As OpenXmlAttribute In el.GetAttributes()
+            Dim id As String = attr.Value
+            If attr.NamespaceUri <> "http://schemas.openxmlformats.org/officeDocument/2006/relationships" OrElse mappaImmagini.ContainsKey(id) Then Continue For
+            If Not mappaRelazioni.ContainsKey(id) Then
+              Dim link As HyperlinkRelationship = parteOrigine.HyperlinkRelationships.FirstOrDefault(Function(h) h.Id = id)
+              Dim esterna As ExternalRelationship = parteOrigine.ExternalRelationships.FirstOrDefault(Function(r) r.Id = id)
+              Dim parte As IdPartPair = parteOrigine.Parts.FirstOrDefault(Function(p) p.RelationshipId = id)
+              If link IsNot Nothing Then
+                mappaRelazioni.Add(id, docPart.AddHyperlinkRelationship(link.Uri, link.IsExternal).Id)
+              ElseIf esterna IsNot Nothing Then
+                mappaRelazioni.Add(id, docPart.AddExternalRelationship(esterna.RelationshipType, esterna.Uri).Id)
+              ElseIf parte IsNot Nothing Then
+                mappaRelazioni.Add(id, docPart.GetIdOfPart(docPart.AddPart(parte.OpenXmlPart)))
+              Else
+                mappaRelazioni.Add(id, id)
+              End If
+            End If
+            el.SetAttribute(New OpenXmlAttribute(attr.Prefix, attr.LocalName, attr.NamespaceUri, mappaRelazioni(id)))
+          Next
+        Next
+
         For Each blip As DocumentFormat.OpenXml.Drawing.Blip In blips
+          ' A linked picture has no embedded image.
+          If blip.Embed Is Nothing Then Continue For
           Dim idEmbed As String = blip.Embed.Value
           ' Ids not found in the map are left as they are.
           If mappaImmagini.ContainsKey(idEmbed) Then

@@ -53,8 +53,11 @@ Public Class ImageTests
         altro.AggiungiImmagine(Immagine(), 4)
       End Using
       Dim originale As Byte()
-      Using altro = WordprocessingDocument.Open(path, False)
+      Using altro = WordprocessingDocument.Open(path, True)
         originale = DocumentTests.Dati(altro.MainDocumentPart.ImageParts.Single())
+        Dim rel = altro.MainDocumentPart.AddHyperlinkRelationship(New Uri("https://example.org/"), True)
+        Dim link As New DocumentFormat.OpenXml.Wordprocessing.Hyperlink(New Run()) With {.Id = rel.Id}
+        altro.MainDocumentPart.Document.Body.AppendChild(New Paragraph(link))
       End Using
 
       Using doc = DocumentTests.Crea(Sub(wg)
@@ -67,6 +70,10 @@ Public Class ImageTests
         Assert.Equal(2, blips.Count)
         Assert.NotEqual(blips(0).Embed.Value, blips(1).Embed.Value)
         Assert.Equal(originale, DocumentTests.Dati(main.GetPartById(blips(1).Embed.Value)))
+        ' The hyperlink's relationship is copied too; the other document's section is not.
+        Dim link = main.Document.Body.Descendants(Of DocumentFormat.OpenXml.Wordprocessing.Hyperlink)().Single()
+        Assert.Equal(New Uri("https://example.org/"), main.HyperlinkRelationships.Single(Function(h) h.Id = link.Id.Value).Uri)
+        Assert.Single(main.Document.Body.Elements(Of SectionProperties)())
       End Using
     Finally
       IO.File.Delete(path)
