@@ -301,9 +301,9 @@ Partial Public Class WordGenerator
 
     'Calcoli volti a rendere il titolo sempre allineato a metà pagina
     If posPercent > 0 Then
-      rapporto = (10.0F / posPercent)
+      rapporto = (posPercent / 100.0F)
     End If
-    ' Example: A4 height 841.9 pt × (10 / 33) / 36 pt font ≈ 7.09, so 7 blank lines.
+    ' Example: A4 height 841.9 pt × (33 / 100) / 36 pt font ≈ 7.72, so 8 blank lines.
     spaziMax = ((paraLength * rapporto) / fSig)
 
     'Inserisco gli spazi prima del capitolo

@@ -18,15 +18,15 @@ Public Class StructureTests
   Public Sub AggiungiSezione_TitoloMaiuscoloCentratoDopoLeRigheVuote()
     Using doc = DocumentTests.Crea(Sub(wg) wg.AggiungiSezione("Titolo", True, True, True, "Sotto"))
       Dim p = DocumentTests.Paragrafi(doc)
-      ' A4 height 841.9 pt x (10 / 33) / 36 pt gives 7 blank lines, the first after the break.
+      ' A4 height 841.9 pt x (33 / 100) / 36 pt gives 8 blank lines, the first after the break.
       Assert.Equal(BreakValues.Page, p(1).Descendants(Of Break)().Single().Type.Value)
-      Assert.All(p.Skip(1).Take(7), Sub(x) Assert.Equal("", x.InnerText))
-      Assert.Equal("TITOLO", p(8).InnerText)
-      Assert.Equal("Heading1", p(8).ParagraphProperties.ParagraphStyleId.Val.Value)
-      Assert.Equal(JustificationValues.Center, p(8).ParagraphProperties.Justification.Val.Value)
-      Assert.Equal("72", p(8).Descendants(Of FontSize)().First().Val.Value)
-      Assert.Equal("Sotto", p(9).InnerText)
+      Assert.All(p.Skip(1).Take(8), Sub(x) Assert.Equal("", x.InnerText))
+      Assert.Equal("TITOLO", p(9).InnerText)
+      Assert.Equal("Heading1", p(9).ParagraphProperties.ParagraphStyleId.Val.Value)
       Assert.Equal(JustificationValues.Center, p(9).ParagraphProperties.Justification.Val.Value)
+      Assert.Equal("72", p(9).Descendants(Of FontSize)().First().Val.Value)
+      Assert.Equal("Sotto", p(10).InnerText)
+      Assert.Equal(JustificationValues.Center, p(10).ParagraphProperties.Justification.Val.Value)
       Assert.Equal(BreakValues.Page, p.Last().Descendants(Of Break)().Single().Type.Value)
     End Using
   End Sub
