@@ -54,10 +54,10 @@ Partial Public Class WordGenerator
 
         ' Hyperlinks, external targets and other parts (charts, headers) referenced by the copy get
         ' a relationship here, and their ids are remapped. Image ids are remapped below.
-        For Each el As OpenXmlElement In copia.Descendants().Prepend(copia).ToList()
-          For Each attr As OpenXmlAttribute In el.GetAttributes()
-            Dim id As String = attr.Value
-            If attr.NamespaceUri <> "http://schemas.openxmlformats.org/officeDocument/2006/relationships" OrElse mappaImmagini.ContainsKey(id) Then Continue For
+        For Each nodo As OpenXmlElement In copia.Descendants().Prepend(copia).ToList()
+          For Each attributo As OpenXmlAttribute In nodo.GetAttributes()
+            Dim id As String = attributo.Value
+            If attributo.NamespaceUri <> "http://schemas.openxmlformats.org/officeDocument/2006/relationships" OrElse mappaImmagini.ContainsKey(id) Then Continue For
             If Not mappaRelazioni.ContainsKey(id) Then
               Dim link As HyperlinkRelationship = parteOrigine.HyperlinkRelationships.FirstOrDefault(Function(h) h.Id = id)
               Dim esterna As ExternalRelationship = parteOrigine.ExternalRelationships.FirstOrDefault(Function(r) r.Id = id)
@@ -72,7 +72,7 @@ Partial Public Class WordGenerator
                 mappaRelazioni.Add(id, id)
               End If
             End If
-            el.SetAttribute(New OpenXmlAttribute(attr.Prefix, attr.LocalName, attr.NamespaceUri, mappaRelazioni(id)))
+            nodo.SetAttribute(New OpenXmlAttribute(attributo.Prefix, attributo.LocalName, attributo.NamespaceUri, mappaRelazioni(id)))
           Next
         Next
 

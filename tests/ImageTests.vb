@@ -56,7 +56,7 @@ Public Class ImageTests
       Using altro = WordprocessingDocument.Open(path, True)
         originale = DocumentTests.Dati(altro.MainDocumentPart.ImageParts.Single())
         Dim rel = altro.MainDocumentPart.AddHyperlinkRelationship(New Uri("https://example.org/"), True)
-        Dim link As New DocumentFormat.OpenXml.Wordprocessing.Hyperlink(New Run()) With {.Id = rel.Id}
+        Dim link As New Hyperlink(New Run()) With {.Id = rel.Id}
         altro.MainDocumentPart.Document.Body.AppendChild(New Paragraph(link))
       End Using
 
@@ -71,7 +71,7 @@ Public Class ImageTests
         Assert.NotEqual(blips(0).Embed.Value, blips(1).Embed.Value)
         Assert.Equal(originale, DocumentTests.Dati(main.GetPartById(blips(1).Embed.Value)))
         ' The hyperlink's relationship is copied too; the other document's section is not.
-        Dim link = main.Document.Body.Descendants(Of DocumentFormat.OpenXml.Wordprocessing.Hyperlink)().Single()
+        Dim link = main.Document.Body.Descendants(Of Hyperlink)().Single()
         Assert.Equal(New Uri("https://example.org/"), main.HyperlinkRelationships.Single(Function(h) h.Id = link.Id.Value).Uri)
         Assert.Single(main.Document.Body.Elements(Of SectionProperties)())
       End Using
