@@ -31,7 +31,7 @@ Partial Public Class WordGenerator
     End With
 
     'Aggiungo un'interruzione di sezione
-    ImpostaLayoutMulticolonna()
+    ChiudiSezioneTOC()
     ' The section break right after restores a single column for the content that follows.
     ImpostaLayoutMulticolonna(1)
 
@@ -42,7 +42,7 @@ Partial Public Class WordGenerator
   ''' <summary>
   ''' Adds a continuous section break without columns, using margins of 2896 twips per side.
   ''' </summary>
-  Private Sub ImpostaLayoutMulticolonna()
+  Private Sub ChiudiSezioneTOC()
     Dim para As New Wordprocessing.Paragraph()
     Dim paraProp As ParagraphProperties
     Dim sectProp As SectionProperties
