@@ -108,7 +108,7 @@ Partial Public Class WordGenerator
     Dim strmImg As IO.MemoryStream
     Dim dimensioniLogo As System.Drawing.Size
     Dim footer As Footer
-    Dim tt As Table
+    Dim tabella As Table
     Dim tp As TableProperties
     Dim trMain As TableRow
     Dim tc, tc2 As TableCell
@@ -123,7 +123,7 @@ Partial Public Class WordGenerator
     'Footer ha solo una tabella invisibile con il numero pagina e il logo
 
     'Creo la tabella
-    tt = New Table()
+    tabella = New Table()
 
     ' Width 5000 in Pct units is in fiftieths of a percent, which is 100% of the text width.
     ' Borders are none, so the table only positions its contents.
@@ -138,7 +138,7 @@ Partial Public Class WordGenerator
                                 New InsideVerticalBorder() With {.Val = BorderValues.None}
                                 )
                 )
-    tt.Append(tp)
+    tabella.Append(tp)
 
     'La tabella ha un'unica riga
     trMain = New TableRow()
@@ -199,10 +199,10 @@ Partial Public Class WordGenerator
 
     trMain.Append(tc)
     trMain.Append(tc2)
-    tt.Append(trMain)
+    tabella.Append(trMain)
 
     'Applico la tabella al footer
-    footer.Append(tt)
+    footer.Append(tabella)
     footerPart.Footer = footer
 
   End Sub

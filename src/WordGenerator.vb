@@ -289,14 +289,14 @@ Partial Public Class WordGenerator
   Public Sub AggiungiSezione(titolo As String, nuovaPaginaPrima As Boolean, nuovaPaginaDopo As Boolean, segnalibro As Boolean, Optional sottotitolo As String = Nothing, Optional posPercent As Single = 33)
     If nuovaPaginaPrima Then NuovaPagina()
 
-    Dim fSig As Integer = FontSezione.Size
+    Dim dimensioneFont As Integer = FontSezione.Size
     Dim rapporto As Single
-    Dim paraLength As Single
+    Dim altezzaPagina As Single
     Dim spaziMax As Integer
 
 
     ' Returns 0 when the body has no page size, which also gives no leading lines.
-    paraLength = GetAltezzaPaginaInPunti()
+    altezzaPagina = GetAltezzaPaginaInPunti()
 
 
     'Calcoli volti a rendere il titolo sempre allineato a metà pagina
@@ -304,7 +304,7 @@ Partial Public Class WordGenerator
       rapporto = (posPercent / 100.0F)
     End If
     ' Example: A4 height 841.9 pt × (33 / 100) / 36 pt font ≈ 7.72, so 8 blank lines.
-    spaziMax = ((paraLength * rapporto) / fSig)
+    spaziMax = ((altezzaPagina * rapporto) / dimensioneFont)
 
     'Inserisco gli spazi prima del capitolo
     For cont = 1 To spaziMax
@@ -372,18 +372,18 @@ Partial Public Class WordGenerator
   ''' livello is zero-based: 0 gives Heading1.
   ''' </summary>
   Public Sub AggiungiSegnalibro(livello As Integer)
-    Dim nl As String
-    Dim ip As DocumentFormat.OpenXml.Wordprocessing.Justification
-    ip = LastParagraph.ParagraphProperties.Justification
+    Dim nomeStile As String
+    Dim allineamento As DocumentFormat.OpenXml.Wordprocessing.Justification
+    allineamento = LastParagraph.ParagraphProperties.Justification
 
-    nl = "Heading" & (livello + 1).ToString()
+    nomeStile = "Heading" & (livello + 1).ToString()
     ' This discards the paragraph's spacing and tab stops. Only justification is carried over.
     LastParagraph.ParagraphProperties = New ParagraphProperties(
-                                         New ParagraphStyleId() With {.Val = nl}
+                                         New ParagraphStyleId() With {.Val = nomeStile}
                                        )
 
-    If (ip IsNot Nothing) Then
-      LastParagraph.ParagraphProperties.Justification = New Justification() With {.Val = ip.Val}
+    If (allineamento IsNot Nothing) Then
+      LastParagraph.ParagraphProperties.Justification = New Justification() With {.Val = allineamento.Val}
     End If
 
   End Sub
