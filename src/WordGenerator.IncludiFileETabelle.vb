@@ -234,12 +234,12 @@ Partial Public Class WordGenerator
     ' column widths as given.
     tp = New TableProperties(
                 New TableBorders(
-                                New TopBorder() With {.Val = New EnumValue(Of BorderValues)(BorderValues.Single), .Size = 4UI, .Color = coloreBordo},
-                                New BottomBorder() With {.Val = New EnumValue(Of BorderValues)(BorderValues.Single), .Size = 4UI, .Color = coloreBordo},
-                                New LeftBorder() With {.Val = New EnumValue(Of BorderValues)(BorderValues.Single), .Size = 4UI, .Color = coloreBordo},
-                                New RightBorder() With {.Val = New EnumValue(Of BorderValues)(BorderValues.Single), .Size = 4UI, .Color = coloreBordo},
-                                New InsideHorizontalBorder() With {.Val = New EnumValue(Of BorderValues)(BorderValues.Single), .Size = 4UI, .Color = coloreBordo},
-                                New InsideVerticalBorder() With {.Val = New EnumValue(Of BorderValues)(BorderValues.Single), .Size = 4UI, .Color = coloreBordo}
+                                New TopBorder() With {.Val = BorderValues.Single, .Size = 4UI, .Color = coloreBordo},
+                                New BottomBorder() With {.Val = BorderValues.Single, .Size = 4UI, .Color = coloreBordo},
+                                New LeftBorder() With {.Val = BorderValues.Single, .Size = 4UI, .Color = coloreBordo},
+                                New RightBorder() With {.Val = BorderValues.Single, .Size = 4UI, .Color = coloreBordo},
+                                New InsideHorizontalBorder() With {.Val = BorderValues.Single, .Size = 4UI, .Color = coloreBordo},
+                                New InsideVerticalBorder() With {.Val = BorderValues.Single, .Size = 4UI, .Color = coloreBordo}
                                 ),
                 New TableWidth() With {.Width = CStr(larghezza), .Type = TableWidthUnitValues.Dxa},
                 New TableJustification() With {.Val = TableRowAlignmentValues.Center},
@@ -379,7 +379,6 @@ Partial Public Class WordGenerator
   Public Sub SetColoreSfondoCella(tabella As Table, riga As Integer, colonna As Integer, colore As System.Drawing.Color)
     Dim cell As TableCell
     Dim tProp As TableCellProperties
-    Dim ShadingParam As Shading
     ' Works whether or not the cell already has properties.
     cell = tabella.Elements(Of TableRow)().ElementAt(riga).Elements(Of TableCell)().ElementAt(colonna)
     If cell.TableCellProperties Is Nothing Then
@@ -388,12 +387,10 @@ Partial Public Class WordGenerator
       tProp = cell.TableCellProperties
     End If
 
-    ShadingParam = New Shading() With {
+    ' A later call replaces the shading.
+    tProp.Shading = New Shading() With {
         .Fill = ColorToHex(colore)
     }
-
-    ' A later call replaces the shading.
-    tProp.Shading = ShadingParam
     cell.TableCellProperties = tProp
 
   End Sub

@@ -15,16 +15,16 @@ Partial Public Class WordGenerator
     'Impostazioni sezione iniziale
     sectionParam = New SectionProperties(
                                         New PageSize() With {
-                                            .Width = CType(11906UI, UInt32Value), 'a4
-                                            .Height = CType(16838UI, UInt32Value) 'a4
+                                            .Width = 11906UI, 'a4
+                                            .Height = 16838UI 'a4
                                         },
                                         New PageMargin() With {
                                             .Top = 1440,
                                             .Bottom = 1440,
-                                            .Left = CType(1440UI, UInt32Value),
-                                            .Right = CType(1440UI, UInt32Value),
-                                            .Header = CType(720UI, UInt32Value),
-                                            .Footer = CType(720UI, UInt32Value)
+                                            .Left = 1440UI,
+                                            .Right = 1440UI,
+                                            .Header = 720UI,
+                                            .Footer = 720UI
                                         }
                                       )
 

@@ -9,7 +9,6 @@ Partial Public Class WordGenerator
   ''' </summary>
   Private Shared Sub CreaStileParagrafo(StylePart As StyleDefinitionsPart, num As Integer)
     Dim uniqueID As String
-    Dim uName As String
     Dim stili As Styles
     Dim s As Style
     Dim sn As StyleName
@@ -20,14 +19,13 @@ Partial Public Class WordGenerator
 
     ' The id must match what AggiungiSegnalibro builds from livello + 1.
     uniqueID = "Heading" & (num + 1).ToString
-    uName = "Heading" & (num + 1).ToString
 
     stili = StylePart.Styles
 
     ' Creo il nuovo stile
     s = New Style() With {.StyleId = uniqueID, .CustomStyle = True}
 
-    sn = New StyleName() With {.Val = uName}
+    sn = New StyleName() With {.Val = uniqueID}
     s.Append(sn)
 
     sp = New StyleParagraphProperties()

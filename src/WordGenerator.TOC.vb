@@ -54,17 +54,17 @@ Partial Public Class WordGenerator
 
     secType = New SectionType() With {.Val = SectionMarkValues.Continuous}
     pgSZ = New PageSize() With {
-      .Width = CType(11906UI, UInt32Value),
-      .Height = CType(16838UI, UInt32Value)
+      .Width = 11906UI,
+      .Height = 16838UI
     }
     ' Example: 11906 − 2 × 2896 = 6114 twips ≈ 10.78 cm of text width.
     pgMrg = New PageMargin() With {
       .Top = 1440,
       .Bottom = 1440,
-      .Left = CType(2896UI, UInt32Value),
-      .Right = CType(2896UI, UInt32Value),
-      .Header = CType(720UI, UInt32Value),
-      .Footer = CType(720UI, UInt32Value)
+      .Left = 2896UI,
+      .Right = 2896UI,
+      .Header = 720UI,
+      .Footer = 720UI
     }
     sectProp = New SectionProperties(secType, pgSZ, pgMrg)
 

@@ -533,7 +533,7 @@ Partial Public Class WordGenerator
     If sectPr IsNot Nothing Then
       Dim pgSize As PageSize = sectPr.Elements(Of PageSize)().FirstOrDefault()
       If pgSize IsNot Nothing Then
-        altezza = CShort(CInt(pgSize.Height.Value)) / 20.0F
+        altezza = pgSize.Height.Value / 20.0F
       Else
         altezza = 0
       End If
@@ -613,16 +613,16 @@ Partial Public Class WordGenerator
                                                 .Val = SectionMarkValues.Continuous
                                             },
                                             New PageSize() With {
-                                                .Width = CType(11906UI, UInt32Value),
-                                                .Height = CType(16838UI, UInt32Value)
+                                                .Width = 11906UI,
+                                                .Height = 16838UI
                                             },
                                             New PageMargin() With {
                                                 .Top = 1440,
                                                 .Bottom = 1440,
-                                                .Left = CType(1440UI, UInt32Value),
-                                                .Right = CType(1440UI, UInt32Value),
-                                                .Header = CType(720UI, UInt32Value),
-                                                .Footer = CType(720UI, UInt32Value)
+                                                .Left = 1440UI,
+                                                .Right = 1440UI,
+                                                .Header = 720UI,
+                                                .Footer = 720UI
                                             }
                                           )
                                   )
