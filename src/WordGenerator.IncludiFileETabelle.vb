@@ -6,7 +6,6 @@ Imports IO = System.IO
 Partial Public Class WordGenerator
 
 #Region "IncludiFile"
-  'Begin InCludi file
 
   'Include nel documento corrente il contenuto di un altro file docx
   Public Sub IncludiFile(nomeFile As String)
@@ -93,10 +92,7 @@ Partial Public Class WordGenerator
   End Sub
 #End Region
 
-  'End InCludi file
-
 #Region "Tabella"
-  'Begin Tabella
 
   Public Sub CreaFooter(mainPart As MainDocumentPart)
     'Dato che per ora il footer è molto semplice non creo una API apposita
